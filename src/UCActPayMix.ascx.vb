@@ -336,7 +336,7 @@ Partial Public Class UCActPayMix
 
         Dim AppCount As Integer = 0
         Dim TbText As TextBox
-        TbText = DirectCast(Me.FindControl("TBAcpMemo"), System.Web.UI.WebControls.TextBox)
+        TbText = DirectCast(Me.FindControl("ctl_AcpMemo"), System.Web.UI.WebControls.TextBox)
         If Not TbText Is Nothing Then
             If TbText.Text = "" Then
                 AppCount += 1
@@ -345,7 +345,7 @@ Partial Public Class UCActPayMix
             End If
         End If
 
-        TbText = DirectCast(Me.FindControl("TBAcpSubMemo"), System.Web.UI.WebControls.TextBox)
+        TbText = DirectCast(Me.FindControl("ctl_AcpSubMemo"), System.Web.UI.WebControls.TextBox)
         If Not TbText Is Nothing Then
             If TbText.Text = "" Then
                 AppCount += 1

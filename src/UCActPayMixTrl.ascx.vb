@@ -445,7 +445,7 @@ Partial Public Class UCActPayMixTrl
 
         Dim objTemp As TextBox
         ' A control that is not found skips its check. Text with only spaces passes.
-        objTemp = CType(Me.FindControl("TBAcpMemo"), TextBox)
+        objTemp = CType(Me.FindControl("ctl_AcpMemo"), TextBox)
         If Not objTemp Is Nothing Then
             If objTemp.Text = "" Then
                 intSN += 1
@@ -458,7 +458,7 @@ Partial Public Class UCActPayMixTrl
             End If
         End If
 
-        objTemp = CType(Me.FindControl("TBAcpSubMemo"), TextBox)
+        objTemp = CType(Me.FindControl("ctl_AcpSubMemo"), TextBox)
         If Not objTemp Is Nothing Then
             If objTemp.Text = "" Then
                 intSN += 1

@@ -593,11 +593,11 @@ Partial Public Class UCActPayVisaMix
             Dim dblAddTotal As Double = 0
             For I As Integer = 0 To .Items.Count - 1
                 strDepCode = MyWebTools.ObjCtrlTool.GetCtrlToolTip(.Items(I), "TBdgBgtDepName")
-                strPlanCodeName = MyWebTools.ObjCtrlTool.GetCtrlToolTip(.Items(I), "TBdgOulName")
+                strPlanCodeName = MyWebTools.ObjCtrlTool.GetCtrlToolTip(.Items(I), "TBdgPlanName")
                 strOulCodeName = MyWebTools.ObjCtrlTool.GetCtrlVal(.Items(I), "TBdgOulName")
                 dblTotalMoney = MyExtensionsTools.ExtenNum.ToMyNumberNonFormat(MyWebTools.ObjCtrlTool.GetCtrlVal(.Items(I), "TBdgAcvMoney").ToString)
                 dblAddTotal = 0
-                ' The outlay tooltip has the form "year:code". The year part selects which code
+                ' The plan tooltip has the form "year:code". The year part selects which code
                 ' version the outlay query reads. When there is no colon, the year becomes "0".
                 SplitString(strAcvOutlayYear, strAcvOutlayYears, strPlanCodeName, ":")        '// 計畫名稱:計畫代號
                 If blnEnable Then
