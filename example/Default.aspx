@@ -35,6 +35,7 @@
         <asp:CheckBox ID="CBEPayment" runat="server" Text="其他代支" />
         <asp:CheckBox ID="CBAutoTempPay" runat="server" Text="轉自動暫付" />
         <uc:ActPayVisaMix ID="UCActPayVisaMix1" runat="server" />
+        <div>合計：<asp:Label ID="LBTotalAcvMoney" runat="server" />　預算單位：<asp:Label ID="LBBgtDep" runat="server" /></div>
         <uc:ActWordNum ID="UCActWordNum1" runat="server" />
         <asp:Button ID="BtnAdd" runat="server" Text="新增" />
         <asp:Button ID="BtnEdit" runat="server" Text="修改" />

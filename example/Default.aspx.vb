@@ -12,6 +12,7 @@ Public Class DefaultPage
     Protected WithEvents UCActPayVisaMix1 As UCActPayVisaMix
     Protected WithEvents UCActWordNum1 As UCActWordNum
     Protected WithEvents PHHeader As PlaceHolder
+    Protected WithEvents LBTotalAcvMoney, LBBgtDep As Label
     Protected WithEvents BtnAdd, BtnEdit, BtnSave, BtnDelete, BtnCancel As Button
 
     ' UCActPayMix, or UCActPayMixTrl for the travel header: both have the same members.
@@ -153,6 +154,12 @@ Public Class DefaultPage
         objHeader.CancelData()
         UCActPayVisaMix1.CancelData()
         UCActWordNum1.CancelData()
+    End Sub
+
+    ''' <summary>The lines' total and the first row's budget department, once the grid is bound.</summary>
+    Private Sub Page_PreRenderComplete(ByVal sender As Object, ByVal e As EventArgs) Handles Me.PreRenderComplete
+        LBTotalAcvMoney.Text = Format(UCActPayVisaMix1.GetTotalAcvMoney, "#,0")
+        LBBgtDep.Text = UCActPayVisaMix1.GetBgtDep
     End Sub
 
     ''' <summary>Back to view mode with the round list reloaded and the round selected (0: the first).</summary>
