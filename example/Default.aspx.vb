@@ -44,8 +44,12 @@ Public Class DefaultPage
     End Sub
 
     Private Sub Page_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
-        If Not IsPostBack Then UCAcpPayNoPrv1.SetUCData()
         SetControls()
+        ' The picker lists the rounds of the case it was given; the round it then selects goes to the others.
+        If Not IsPostBack Then
+            UCAcpPayNoPrv1.SetUCData()
+            SetControls()
+        End If
     End Sub
 
     ''' <summary>Hands the case, the round and the action to every control; they keep none of it between requests.</summary>

@@ -65,7 +65,7 @@ Partial Class UCAcpPayNoPrv
     End Property
     Public Property acpPayNo() As Integer
         Get
-            Return ctl_AcpPayNo.Value
+            Return Val(ctl_AcpPayNo.Value)
         End Get
         Set(ByVal value As Integer)
 
@@ -82,10 +82,10 @@ Partial Class UCAcpPayNoPrv
         End If
     End Sub
     Private Sub Page_PreRender(sender As Object, e As System.EventArgs) Handles Me.PreRender
-        ' In query and delete modes the enabled state set earlier is kept. For every other action
-        ' the dropdown is enabled at render time.
-        If Not (enuCtrPageAction = MyCoreTools.EnumFun.PageAction.QueryData _
-                Or enuCtrPageAction = MyCoreTools.EnumFun.PageAction.DeleteData) Then
+        ' In query and delete modes the dropdown is enabled at render time. While adding or
+        ' editing it keeps the disabled state that AddData and EditData set.
+        If enuCtrPageAction = MyCoreTools.EnumFun.PageAction.QueryData _
+                Or enuCtrPageAction = MyCoreTools.EnumFun.PageAction.DeleteData Then
             BtnAddStatus()
         End If
     End Sub

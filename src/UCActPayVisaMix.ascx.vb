@@ -290,6 +290,9 @@ Partial Public Class UCActPayVisaMix
         Call TxtClear()
         Call BtnAddStatus()
 
+        ' AddListRow reads the grid's rows, so the grid shows the new round's rows first, not the
+        ' ones of the round viewed before.
+        BindGrid2Data()
         '加一筆空白新增紀錄
         AddListRow(1, -1, True, False)
 

@@ -23,4 +23,15 @@ Public Module Cases
     Public Function OpenCase(ByVal parAcmNo As Integer, Optional ByVal parQuery As String = "") As WebForm
         Return New WebForm("acmYear=115&acmNo=" & parAcmNo & "&acmNo1=0&mod=2&EnableMarkDate=1" & parQuery)
     End Function
+
+    ''' <summary>Starts a new round on the page (新增) and types the mark date and the lines' amounts in page order;
+    ''' the caller presses 存檔.</summary>
+    Public Sub StartRound(ByVal parPage As WebForm, ByVal parMarkDate As String, ByVal ParamArray parAmounts() As String)
+        parPage.Click("BtnAdd")
+        parPage.Type("ctl_AcpMarkDate", parMarkDate)
+        Dim lstLines = parPage.FindAll("TBdlAcvMoney")
+        For i As Integer = 0 To parAmounts.Length - 1
+            parPage.TypeInto(lstLines(i), parAmounts(i))
+        Next
+    End Sub
 End Module
