@@ -108,15 +108,16 @@ Namespace DB.ActMixPay.DAT.DAL
         Private Const strVisaKey As String = "acmYear,acmNo,acvNo,acmNo1,acvNo1,acmNo2,acvNo2"
         Private Const strLineKey As String = strVisaKey & ",acpPayYear,acpPayNo,acvSubNo"
 
-        ''' <summary>The sum of amount and adjustment of the lines in parTable under the row alias.</summary>
-        Private Shared Function PaidSum(ByVal parTable As String, ByVal parAlias As String, ByVal parKey As String, ByVal parRound As String) As String
+        ''' <summary>The sum of amount and adjustment of the lines in parTable under the row alias: of every
+        ''' round, or with parThisRound of this round only.</summary>
+        Private Shared Function PaidSum(ByVal parTable As String, ByVal parAlias As String, ByVal parKey As String, ByVal parThisRound As Boolean) As String
             Return "IsNull((SELECT Sum(r.acvMoney + IsNull(r.acvAdjustMoney,0)) FROM " & parTable & " r WHERE " &
-                   KeyMatch("r", parAlias, parKey) & " AND r.acpPayNoPrv" & parRound & "),0)"
+                   KeyMatch("r", parAlias, parKey) & If(parThisRound, " AND r.acpPayNoPrv=@acpPayNoPrv", "") & "),0)"
         End Function
 
         ''' <summary>The case's visa lines that can be paid, and its earlier paid prepay lines (acpPayNo &gt; 0)
-        ''' that take returns: VisaMoneyLeft is what other rounds have not used, TotalPayThisTime what this
-        ''' round pays. A user name of "" means every user's cases.</summary>
+        ''' that take returns: VisaMoneyLeft is what no round has used yet, TotalPayThisTime what this round
+        ''' pays (the control adds the two while a round is edited). A user name of "" means every user's cases.</summary>
         Public Shared Function GetReadyForPayDT(ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, ByVal parAcmNo1 As Integer,
                                                 ByVal parAcpPayYear As Integer, ByVal parAcpPayNoPrv As Integer,
                                                 ByVal parSqlType As EnumFun.ReadyForPaySqlType, ByVal parUserName As String) As DataTable
@@ -129,14 +130,14 @@ Namespace DB.ActMixPay.DAT.DAL
             Dim strSQL As String = "SELECT * FROM (" &
                 "SELECT v.acmYear, v.acmNo, v.acvNo, v.acmNo1, v.acvNo1, v.acmNo2, v.acvNo2, 0 AS acpPayYear, 0 AS acpPayNo, 0 AS acvSubNo, v.acmNo AS acmNoPrv, " &
                 String.Format(strNames, "v") &
-                "v.acvMoney - " & PaidSum("actPayVisa", "v", strVisaKey, "<>@acpPayNoPrv") & " AS VisaMoneyLeft, " &
-                PaidSum("actPayVisa", "v", strVisaKey, "=@acpPayNoPrv") & " AS TotalPayThisTime" &
+                "v.acvMoney - " & PaidSum("actPayVisa", "v", strVisaKey, False) & " AS VisaMoneyLeft, " &
+                PaidSum("actPayVisa", "v", strVisaKey, True) & " AS TotalPayThisTime" &
                 " FROM actVisa v" & String.Format(strCase, "v") &
                 " UNION ALL " &
                 "SELECT p.acmYear, p.acmNo, p.acvNo, p.acmNo1, p.acvNo1, p.acmNo2, p.acvNo2, p.acpPayYear, p.acpPayNo, p.acvSubNo, p.acmNoPrv, " &
                 String.Format(strNames, "p") &
-                "p.acvMoney - " & PaidSum("actPayVisa1", "p", strLineKey, "<>@acpPayNoPrv") & " AS VisaMoneyLeft, " &
-                PaidSum("actPayVisa1", "p", strLineKey, "=@acpPayNoPrv") & " AS TotalPayThisTime" &
+                "p.acvMoney - " & PaidSum("actPayVisa1", "p", strLineKey, False) & " AS VisaMoneyLeft, " &
+                PaidSum("actPayVisa1", "p", strLineKey, True) & " AS TotalPayThisTime" &
                 " FROM actPayVisa p JOIN actVisa v ON " & KeyMatch("p", "v", strVisaKey) & String.Format(strCase, "p") &
                 " AND v.acvPrePayFlag='1' AND p.acpPayNo>0 AND p.acpPayNoPrv<>@acpPayNoPrv" &
                 ") t WHERE VisaMoneyLeft>0 OR TotalPayThisTime<>0 ORDER BY acvNo, acpPayNo, acvSubNo"

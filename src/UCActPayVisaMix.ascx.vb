@@ -1069,7 +1069,7 @@ Partial Public Class UCActPayVisaMix
                         ' acpPayNo with acpPayNoNew at save time.
                         objNewRow("acpPayNo1") = acpPayNoNew
                         objNewRow("acvSubNo1") = intTpl + intBase
-                        strAcvWhere = " acmYear=" & arVal(0) & " And acmNo=" & arVal(1) & " And acvNo=" & arVal(2) & " And acmNo1=" & arVal(3) & " And acvNo1=" & arVal(4) & " And acmNo2=" & arVal(5) & " And acvNo2=" & arVal(6) & " And acpPayYear=" & arVal(7) & " And acpPayNo=" & arVal(8) & " And acvSubNo=" & arVal(9) & " And acpPayNo1=0"
+                        strAcvWhere = " acmYear=" & arVal(0) & " And acmNo=" & arVal(1) & " And acvNo=" & arVal(2) & " And acmNo1=" & arVal(3) & " And acvNo1=" & arVal(4) & " And acmNo2=" & arVal(5) & " And acvNo2=" & arVal(6) & " And acpPayYear=" & arVal(7) & " And acpPayNo=" & arVal(8) & " And acvSubNo=" & arVal(9)
 
                     Else
                         objNewRow("acpPayYear") = MySessionTools.SessionManager.Default_Year
@@ -1077,7 +1077,7 @@ Partial Public Class UCActPayVisaMix
                         objNewRow("acvSubNo") = intTpl + intBase
                         objNewRow("acpPayNo1") = 0
                         objNewRow("acvSubNo1") = 0
-                        strAcvWhere = " acmYear=" & arVal(0) & " And acmNo=" & arVal(1) & " And acvNo=" & arVal(2) & " And acmNo1=" & arVal(3) & " And acvNo1=" & arVal(4) & " And acmNo2=" & arVal(5) & " And acvNo2=" & arVal(6) & " And acpPayNo=0 "
+                        strAcvWhere = " acmYear=" & arVal(0) & " And acmNo=" & arVal(1) & " And acvNo=" & arVal(2) & " And acmNo1=" & arVal(3) & " And acvNo1=" & arVal(4) & " And acmNo2=" & arVal(5) & " And acvNo2=" & arVal(6) & " And IsNull(acpPayNo1,0)=0 And IsNull(acvSubNo1,0)=0"
                     End If
 
                     objNewRow("acpPayYear1") = MySessionTools.SessionManager.Default_Year
