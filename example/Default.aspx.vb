@@ -110,46 +110,43 @@ Public Class DefaultPage
     ''' <summary>The lines first, then the header with the lines' tables, in one transaction.</summary>
     Private Sub BtnSave_Click(ByVal sender As Object, ByVal e As EventArgs) Handles BtnSave.Click
         SetControls()
-        Dim objCn As SqlConnection = Nothing, objCmd As SqlCommand = Nothing, objTrans As SqlTransaction = Nothing
-        MyDBTools.DBSQLTool.CheckConnection(objCmd, objTrans, objCn)
-        Try
-            UCActPayVisaMix1.SaveData(objTrans)
-            objHeader.actPayVisaDT = UCActPayVisaMix1.actPayVisaDT
-            objHeader.actPayVisa1DT = UCActPayVisaMix1.actPayVisa1DT
-            objHeader.acpPayNoPrv = UCActPayVisaMix1.acpPayNoPrv
-            objHeader.SaveData(objTrans)
-            UCAcpPayNoPrv1.SaveData(objCmd, objTrans)
-            UCActWordNum1.SaveData(objCmd, objTrans)
-            objTrans.Commit()
-        Catch ex As Exception
-            objTrans.Rollback()
-            MyWebTools.WebMsgBox.Show(ex.Message)
-            Return
-        Finally
-            MyDBTools.DBSQLTool.CloseCn(objCn, objCmd, objTrans)
-        End Try
-        ShowRound(UCActPayVisaMix1.acpPayNoPrv)
+        If InTransaction(Sub(parCmd, parTrans)
+                             UCActPayVisaMix1.SaveData(parTrans)
+                             objHeader.actPayVisaDT = UCActPayVisaMix1.actPayVisaDT
+                             objHeader.actPayVisa1DT = UCActPayVisaMix1.actPayVisa1DT
+                             objHeader.acpPayNoPrv = UCActPayVisaMix1.acpPayNoPrv
+                             objHeader.SaveData(parTrans)
+                             UCAcpPayNoPrv1.SaveData(parCmd, parTrans)
+                             UCActWordNum1.SaveData(parCmd, parTrans)
+                         End Sub) Then ShowRound(UCActPayVisaMix1.acpPayNoPrv)
     End Sub
 
     Private Sub BtnDelete_Click(ByVal sender As Object, ByVal e As EventArgs) Handles BtnDelete.Click
         SetControls()
+        If InTransaction(Sub(parCmd, parTrans)
+                             UCActPayVisaMix1.DeleteData(parTrans)
+                             objHeader.DeleteData(parTrans)
+                             UCAcpPayNoPrv1.DeleteData(parCmd, parTrans)
+                             UCActWordNum1.DeleteData(parCmd, parTrans)
+                         End Sub) Then ShowRound(0)
+    End Sub
+
+    ''' <summary>Runs the work in one transaction and commits it; on an error rolls back and shows the message.</summary>
+    Private Function InTransaction(ByVal parWork As Action(Of SqlCommand, SqlTransaction)) As Boolean
         Dim objCn As SqlConnection = Nothing, objCmd As SqlCommand = Nothing, objTrans As SqlTransaction = Nothing
         MyDBTools.DBSQLTool.CheckConnection(objCmd, objTrans, objCn)
         Try
-            UCActPayVisaMix1.DeleteData(objTrans)
-            objHeader.DeleteData(objTrans)
-            UCAcpPayNoPrv1.DeleteData(objCmd, objTrans)
-            UCActWordNum1.DeleteData(objCmd, objTrans)
+            parWork(objCmd, objTrans)
             objTrans.Commit()
+            Return True
         Catch ex As Exception
             objTrans.Rollback()
             MyWebTools.WebMsgBox.Show(ex.Message)
-            Return
+            Return False
         Finally
             MyDBTools.DBSQLTool.CloseCn(objCn, objCmd, objTrans)
         End Try
-        ShowRound(0)
-    End Sub
+    End Function
 
     Private Sub BtnCancel_Click(ByVal sender As Object, ByVal e As EventArgs) Handles BtnCancel.Click
         Action = EnumFun.PageAction.QueryData
