@@ -92,6 +92,19 @@ Public Class LineGridTests
         Assert.Equal("1,10000", Saved("SELECT acvNo, acvMoney FROM actPayVisa WHERE acmNo=@acmNo", 210))
     End Sub
 
+    ''' <summary>While adding in mode 2, a line's outlay list holds the outlay codes of its row's department and plan.</summary>
+    <Fact>
+    Public Sub OutlayListHoldsTheCodesOfTheRowsPlan()
+        AddCase(212)
+        AddVisa(212, 1, 10000, parPlanCode:="P09")
+        For Each c In {("P09", "5101"), ("P09", "5102"), ("P08", "5103")}
+            Insert("codDepPlanOutlay", "codCodeVer", Year, "codDepCode", "D01", "codPlanCode", c.Item1, "oulOutlayCode", c.Item2, "oulOutlayName", "科目")
+        Next
+        Dim objPage As WebForm = OpenCase(212)
+        objPage.Click("BtnAdd")
+        Assert.Equal({"115:5101", "115:5102"}, objPage.Find("DDLdlOulName").QuerySelectorAll("option").Select(Function(o) o.GetAttribute("value")))
+    End Sub
+
     ''' <summary>Split is enabled while the lines are below the row amount; it adds what the
     ''' typed lines leave, and the typed amount survives its postback.</summary>
     <Fact>
