@@ -922,7 +922,7 @@ Partial Public Class UCActPayVisaMix
                                         SplitString(strAcvOutlayYear, strOulCode, objDBox.SelectedValue, ":")
                                         objNewRow("acvOutlayYear") = MyExtensionsTools.ExtenNum.ToMyInteger(strAcvOutlayYear)
                                         objNewRow("acvOutlayCode") = strOulCode
-                                        Dim arVal1() As String = CType(objDBox.SelectedItem.Text, String).Split(CChar(" "))
+                                        Dim arVal1() As String = CType(objDBox.SelectedItem.Text, String).Split(New Char() {CChar(" ")}, StringSplitOptions.RemoveEmptyEntries)
                                         If Not UBound(arVal1) < 1 Then
                                             objNewRow("OulName") = arVal1(1)
                                         Else

@@ -43,11 +43,12 @@ Public Class LineGridTests
 
     ''' <summary>Round 1 pays the prepay line; round 2, added straight after, shows that paid line as its own row
     ''' (pay number 1 in its key) and saves the return typed under it to actPayVisa1; deleting round 2 removes
-    ''' the return and keeps round 1's line.</summary>
+    ''' the return and keeps round 1's line. Both lines keep the name of the outlay chosen from the list.</summary>
     <Fact>
     Public Sub PaidPrepayLineTakesReturnsInALaterRound()
         AddCase(201)
         AddVisa(201, 1, 5000, parPrePay:=True)
+        Insert("codDepPlanOutlay", "codCodeVer", Year, "codDepCode", "D01", "codPlanCode", "P01", "oulOutlayCode", "5101", "oulOutlayName", "租金")
         Dim objPage As WebForm = SaveRound(201)
         objPage.Click("BtnAdd")
         Assert.Equal("115:201:1:0:0:0:0:115:1:1:201", objPage.Find("LBdgAcvNo_0").GetAttribute("title"))
@@ -57,11 +58,11 @@ Public Class LineGridTests
         objPage.Type("ctl_AcpMarkDate", "115/03/05")
         objPage.Click("BtnSave")
         Assert.Equal("", objPage.Alert)
-        Assert.Equal("1,1,2,1,2,1000", Saved("SELECT acpPayNo, acvSubNo, acpPayNo1, acvSubNo1, acpPayNoPrv, acvMoney FROM actPayVisa1 WHERE acmNo=@acmNo", 201))
+        Assert.Equal("1,1,2,1,2,1000,租金", Saved("SELECT acpPayNo, acvSubNo, acpPayNo1, acvSubNo1, acpPayNoPrv, acvMoney, OulName FROM actPayVisa1 WHERE acmNo=@acmNo", 201))
 
         objPage.Click("BtnDelete")
         Assert.Equal("", Saved("SELECT * FROM actPayVisa1 WHERE acmNo=@acmNo", 201))
-        Assert.Equal("1,5000", Saved("SELECT acpPayNoPrv, acvMoney FROM actPayVisa WHERE acmNo=@acmNo", 201))
+        Assert.Equal("1,5000,租金", Saved("SELECT acpPayNoPrv, acvMoney, OulName FROM actPayVisa WHERE acmNo=@acmNo", 201))
     End Sub
 
     ''' <summary>A saved line with a detail number, seen when the case opens on its round.</summary>
