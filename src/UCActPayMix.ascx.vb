@@ -511,6 +511,9 @@ Partial Public Class UCActPayMix
                 drRow("acmDate") = (CDbl(SessionManager.Default_Year) + 1911) & "/" & intPMonth & "/" & intPDate
 
                 drRow("acpMoney") = 0
+                drRow("acpProdVisaKind") = THProdVisaKind
+                drRow("acpEtcPayment") = THEtcPayment
+                drRow("acmAutoPrePayFlag") = THAcmAutoPrePayFlag
                 drRow("acpPayName") = TBAcpPayName.Text
                 drRow("actBuyKind") = ddlactBuyKind.SelectedValue
 

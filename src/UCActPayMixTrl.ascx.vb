@@ -664,6 +664,9 @@ Partial Public Class UCActPayMixTrl
                 drXls("acpPayDay") = dd
                 drXls("acmDate") = CStr(CType(SessionManager.Default_Year, Double) + 1911) & "/" & dw & "/" & dd
                 drXls("acpMoney") = 0
+                drXls("acpProdVisaKind") = strProdVisaKind
+                drXls("acpEtcPayment") = strEtcPayment
+                drXls("acmAutoPrePayFlag") = strAuthTempPay
                 drXls("acpPayName") = TBAcpPayName.Text     'ADD 衡平分項
                 '匯入 dtTmp
                 dtTmp.ImportRow(drXls)

@@ -595,6 +595,7 @@ Partial Public Class UCActPayVisaMix
             Dim dblTotalMoney As Double = 0
             Dim dblAddTotal As Double = 0
             For I As Integer = 0 To .Items.Count - 1
+                blnEnable = GetCtrlEnable()
                 strDepCode = MyWebTools.ObjCtrlTool.GetCtrlToolTip(.Items(I), "TBdgBgtDepName")
                 strPlanCodeName = MyWebTools.ObjCtrlTool.GetCtrlToolTip(.Items(I), "TBdgPlanName")
                 strOulCodeName = MyWebTools.ObjCtrlTool.GetCtrlVal(.Items(I), "TBdgOulName")
@@ -666,11 +667,12 @@ Partial Public Class UCActPayVisaMix
                             MyWebTools.ObjCtrlTool.SetCtrlVal(.Items(J), "TBdlTranUser", objList1DT.DefaultView(J).Item("acvTranUser").ToString)     '入帳者
                             MyWebTools.ObjCtrlTool.SetCtrlVal(.Items(J), "TBdlVisaNo", objList1DT.DefaultView(J).Item("FK_VisaNo").ToString)
                             MyWebTools.ObjCtrlTool.SetCtrlVal(.Items(J), "TBdlDetailNo", objList1DT.DefaultView(J).Item("FK_DetailNo").ToString)
-                            ' blnEnable is not restored inside the loops. Once a line with an
-                            ' acvExchNo is met, every later line and grid row in this pass is
-                            ' shown read-only.
+                            ' A line with an acvExchNo is shown read-only; each line and grid
+                            ' row starts again from the page action.
                             If objList1DT.DefaultView(J).Item("acvExchNo").ToString <> "" Then
                                 blnEnable = False
+                            Else
+                                blnEnable = GetCtrlEnable()
                             End If
                             '// 支出科目
                             objCtrl1 = MyWebTools.ObjCtrlTool.FindCtrl(.Items(J), "DDLdlAccKind")
@@ -1169,43 +1171,46 @@ Partial Public Class UCActPayVisaMix
         Else
             objConn = parTrans.Connection
         End If
-        With DataGrid2
-            Dim strArForSplit() As String
-            Dim intI As Integer        'datalist迴圈
-            Dim objLbAcpAccTime As System.Web.UI.WebControls.Label
-            Dim objLbAcpAccTime1 As System.Web.UI.WebControls.Label
-            Dim sblRequestCaseMoney As Double
-            For I As Integer = 0 To .Items.Count - 1
-                objLbAcpAccTime = CType(DataGrid2.Items(I).FindControl("LBdgAcvNo"), Label)
-                strArForSplit = objLbAcpAccTime.ToolTip.Split(CChar(":"))
+        Try
+            With DataGrid2
+                Dim strArForSplit() As String
+                Dim intI As Integer        'datalist迴圈
+                Dim objLbAcpAccTime As System.Web.UI.WebControls.Label
+                Dim objLbAcpAccTime1 As System.Web.UI.WebControls.Label
+                Dim sblRequestCaseMoney As Double
+                For I As Integer = 0 To .Items.Count - 1
+                    objLbAcpAccTime = CType(DataGrid2.Items(I).FindControl("LBdgAcvNo"), Label)
+                    strArForSplit = objLbAcpAccTime.ToolTip.Split(CChar(":"))
 
-                objList1DataList = CType(.Items(I).FindControl("DataList1"), DataList)
-                sblRequestCaseMoney = Val(Replace(CType(.Items(I).FindControl("TBdgAcvMoney"), TextBox).Text, ",", ""))
-                dblTotalMoney = 0         '存檔前第一筆資料重新計算
-                ' The line amounts of the grid row plus its adjustment must not exceed the grid
-                ' amount. For example, lines of 6,000 and 3,500 plus an adjustment of 600 make
-                ' 10,100, which fails against 10,000.
-                For intI = 0 To objList1DataList.Items.Count - 1
-                    If intI = objList1DataList.Items.Count - 1 Then
-                        objLbAcpAccTime1 = CType(objList1DataList.Items(intI).FindControl("LBdlNo"), Label)
+                    objList1DataList = CType(.Items(I).FindControl("DataList1"), DataList)
+                    sblRequestCaseMoney = Val(Replace(CType(.Items(I).FindControl("TBdgAcvMoney"), TextBox).Text, ",", ""))
+                    dblTotalMoney = 0         '存檔前第一筆資料重新計算
+                    ' The line amounts of the grid row plus its adjustment must not exceed the grid
+                    ' amount. For example, lines of 6,000 and 3,500 plus an adjustment of 600 make
+                    ' 10,100, which fails against 10,000.
+                    For intI = 0 To objList1DataList.Items.Count - 1
+                        If intI = objList1DataList.Items.Count - 1 Then
+                            objLbAcpAccTime1 = CType(objList1DataList.Items(intI).FindControl("LBdlNo"), Label)
+                        End If
+                        dblTotalMoney += Replace(CType(objList1DataList.Items(intI).FindControl("TBdlAcvMoney"), TextBox).Text, ",", "")
+                    Next intI
+                    Dim sblAdjustMoney As Double = 0     '增加調整數作扣減
+                    Dim TBAdjustMoney As TextBox = CType(.Items(I).FindControl("TBdgAdjustMoney"), TextBox)
+                    If Not (TBAdjustMoney Is Nothing) Then sblAdjustMoney = Val(Replace(TBAdjustMoney.Text, ",", ""))
+                    If sblAdjustMoney < 0 Then
+                        If strErrMsgs <> "" Then strErrMsgs += vbCrLf
+                        strErrMsgs += "第" & I + 1 & "筆調整數不得為負數。"
                     End If
-                    dblTotalMoney += Replace(CType(objList1DataList.Items(intI).FindControl("TBdlAcvMoney"), TextBox).Text, ",", "")
-                Next intI
-                Dim sblAdjustMoney As Double = 0     '增加調整數作扣減
-                Dim TBAdjustMoney As TextBox = CType(.Items(I).FindControl("TBdgAdjustMoney"), TextBox)
-                If Not (TBAdjustMoney Is Nothing) Then sblAdjustMoney = Val(Replace(TBAdjustMoney.Text, ",", ""))
-                If sblAdjustMoney < 0 Then
-                    If strErrMsgs <> "" Then strErrMsgs += vbCrLf
-                    strErrMsgs += "第" & I + 1 & "筆調整數不得為負數。"
-                End If
-                dblTotalMoney += sblAdjustMoney
-                If dblTotalMoney > sblRequestCaseMoney Then
-                    If strErrMsgs <> "" Then strErrMsgs += vbCrLf
-                    strErrMsgs += "第" & I + 1 & "筆預算超出原動支剩餘金額。"
-                End If
-            Next
-        End With
-        If blnKeepFlag Then objConn.Close()
+                    dblTotalMoney += sblAdjustMoney
+                    If dblTotalMoney > sblRequestCaseMoney Then
+                        If strErrMsgs <> "" Then strErrMsgs += vbCrLf
+                        strErrMsgs += "第" & I + 1 & "筆預算超出原動支剩餘金額。"
+                    End If
+                Next
+            End With
+        Finally
+            If blnKeepFlag Then objConn.Close()
+        End Try
         ' Returns "OK" when nothing failed. Otherwise it returns one message per failed row,
         ' separated by line breaks, and SaveData throws them as one exception.
         If strErrMsgs = "" Then strErrMsgs = "OK"
@@ -1216,6 +1221,9 @@ Partial Public Class UCActPayVisaMix
 
 #Region "更新資料庫存取程式"
     Private Sub UpdateDeductReason(Optional ByRef parTrans As SqlTransaction = Nothing)
+        Dim objDBcn As SqlConnection = Nothing
+        Dim objDBCmd As SqlCommand = Nothing
+        Dim blnKeepFlag As Boolean = MyDBTools.DBSQLTool.CheckConnection(objDBCmd, parTrans, objDBcn)
         Try
             '應扣除事由
             Dim strAcpWho6 = txtacpWho6.Text
@@ -1228,7 +1236,7 @@ Partial Public Class UCActPayVisaMix
             strSQLCmd1 = "DELETE actPayAttPaidFrom WHERE acmYear=@acmYear AND acmNo=@acmNo AND acmNo1=@acmNo1 AND acpPayYear=@acpPayYear AND acpPayNo=@acpPayNo AND acpPayNo1=@acpPayNo1 AND acpPayNoPrv=@acpPayNoPrv AND acpOption=6 ;" & vbCrLf
             If chkacpOption6.Checked Then strSQLCmd1 &= "INSERT INTO actPayAttPaidFrom (acmYear,acmNo,acmNo1,acpPayYear,acpPayNo,acpPayNo1,acpPayNoPrv,acpOption,acpWho,acpWho2,acpWho3) VALUES (@acmYear,@acmNo,@acmNo1,@acpPayYear,@acpPayNo,@acpPayNo1,@acpPayNoPrv,@acpOption,@acpWho,@acpWho2,@acpWho3)"
             Dim objDBCmd1 As New SqlCommand
-            ' Needs a transaction: the connection is taken from parTrans.
+            ' The connection is taken from parTrans, the caller's or the one opened above.
             objDBCmd1.Connection = parTrans.Connection
             objDBCmd1.Transaction = parTrans
             objDBCmd1.CommandText = strSQLCmd1
@@ -1245,8 +1253,18 @@ Partial Public Class UCActPayVisaMix
             objDBCmd1.Parameters.AddWithValue("@acpWho2", CObj(IIf(strAcpWho26 = "", DBNull.Value, strAcpWho26)))
             objDBCmd1.Parameters.AddWithValue("@acpWho3", CObj(IIf(strAcpWho36 = "", DBNull.Value, strAcpWho36)))
             MyDBTools.DBSQLTool.GetDBExec(objDBCmd1)
+            If blnKeepFlag Then parTrans.Commit()
         Catch ex As Exception
-
+            If blnKeepFlag Then
+                parTrans.Rollback()
+                MyWebTools.WebMsgBox.Show(ex.Message)
+            Else
+                Throw ex
+            End If
+        Finally
+            If blnKeepFlag Then
+                MyDBTools.DBSQLTool.CloseCn(objDBcn, objDBCmd, parTrans)
+            End If
         End Try
     End Sub
     Private Sub UpdateAddData(Optional ByVal parTrans As SqlTransaction = Nothing)

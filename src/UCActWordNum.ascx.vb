@@ -138,7 +138,7 @@ Partial Class UCActWordNum
 
     Public Sub DeleteData(Optional ByVal parSqlCm As SqlCommand = Nothing, _
                              Optional ByVal parTrans As SqlTransaction = Nothing)
-        Me.UpdateDeleteData(, parTrans)
+        Me.UpdateDeleteData(parSqlCm, parTrans)
     End Sub
 
     ''' <summary>

@@ -144,7 +144,8 @@ Public Class HeaderTests
             ({5000.0}, {"1"}, "0", False, "1"),
             ({5000.0}, {"5000"}, "0", True, "0"),
             ({5000.0, -5000}, {"5000", "500"}, "0", False, "0"),
-            ({5000.0, -5000}, {"5000", "0"}, "0", False, "1")}
+            ({5000.0, -5000}, {"5000", "0"}, "0", False, "1"),
+            ({5000.0}, {"0"}, "0", True, "0")}
         For i As Integer = 0 To lstCases.Length - 1
             Dim c = lstCases(i), intAcmNo As Integer = parFirstAcmNo + i
             AddCase(intAcmNo, parKidNum)

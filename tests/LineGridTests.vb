@@ -76,6 +76,19 @@ Public Class LineGridTests
         Assert.Equal("", Ids(OpenCase(202), "PKDetailNo"))
     End Sub
 
+    ''' <summary>While editing, a line taken by an exchange is read-only; the lines after it stay open.</summary>
+    <Fact>
+    Public Sub OnlyTheExchangedLineIsReadOnlyWhileEditing()
+        AddCase(203)
+        AddVisa(203, 1, 10000)
+        AddVisa(203, 2, 5000)
+        SaveRound(203, "1000", "2000")
+        Db.Rows("UPDATE actPayVisa SET acvExchNo='X1' WHERE acmNo=@acmNo AND acvNo=1", 203)
+        Dim objPage As WebForm = OpenCase(203)
+        objPage.Click("BtnEdit")
+        Assert.Equal({False, True}, objPage.FindAll("TBdlAcvMoney").Select(Function(e) Not e.HasAttribute("disabled")))
+    End Sub
+
     ''' <summary>Add gives every row with money left one line, only the first prefilled with its amount; a ticked
     ''' line is not saved.</summary>
     <Fact>
