@@ -156,7 +156,7 @@ Partial Class UCAcpPayNoPrv
     End Sub
     Public Sub DeleteData(Optional ByVal parSqlCm As SqlCommand = Nothing, Optional ByVal parTrans As SqlTransaction = Nothing)
     End Sub
-    Public Sub SaveData(Optional ByVal ByrefparSqlCm As SqlCommand = Nothing, Optional ByRef parTrans As SqlTransaction = Nothing)
+    Public Sub SaveData(Optional ByVal parSqlCm As SqlCommand = Nothing, Optional ByRef parTrans As SqlTransaction = Nothing)
         BtnAddStatus()
     End Sub
     Public Sub CancelData()
