@@ -97,7 +97,7 @@ Partial Class UCActWordNum
     ''' handlers take effect here.
     ''' </summary>
     Private Sub Page_PreRender(sender As Object, e As System.EventArgs) Handles Me.PreRender
-        Dim dtmTemp As DataTable
+        Dim dtApplyData As DataTable
         Dim strAryKidNums() As String
         ' PageParamsBox must be set before this point, or this line throws.
         Dim strKidNum As String = Me.objCtrlParamsBox.Get_AcmKidNum()
@@ -108,14 +108,14 @@ Partial Class UCActWordNum
             strKidNum = String.Join(",", strAryKidNums)
         End If
 
-        dtmTemp = ActApplyData.GetSelectDT(Me.AcmYear, Me.AcmNo, Me.AcmNo1, strKidNum)
+        dtApplyData = ActApplyData.GetSelectDT(Me.AcmYear, Me.AcmNo, Me.AcmNo1, strKidNum)
 
         ' A blank row keeps Rows(0) from throwing when nothing matches, and the controls get a row
         ' with no values.
-        If dtmTemp.Rows.Count = 0 Then
-            dtmTemp.Rows.Add(dtmTemp.NewRow)
+        If dtApplyData.Rows.Count = 0 Then
+            dtApplyData.Rows.Add(dtApplyData.NewRow)
         End If
-        MyAutoDataCollection.CollectByAttributes.SingleData.SetDataToCtrl(Me, dtmTemp.Rows(0))
+        MyAutoDataCollection.CollectByAttributes.SingleData.SetDataToCtrl(Me, dtApplyData.Rows(0))
     End Sub
 
     Private Sub CheckBtnFun()
