@@ -332,7 +332,6 @@ Partial Public Class UCActPayMix
 
     Private Function CheckAllInputData() As String
         Dim strReturn As String = ""
-        Dim ValidResult = False
 
         Dim AppCount As Integer = 0
         Dim TbText As TextBox
@@ -377,30 +376,30 @@ Partial Public Class UCActPayMix
             ' The same timestamp and user are stamped on the header and on all sub rows.
             strModifyDTime = Format(Now(), "yyyy/MM/dd HH:mm:ss")
 
-            Dim THProdVisaKind As String = "", THEtcPayment As String = "", THAcmAutoPrePayFlag As String = ""
+            Dim strProdVisaKind As String = "", strEtcPayment As String = "", strAcmAutoPrePayFlag As String = ""
 
             Dim cbControl As CheckBox
             cbControl = DirectCast(FindControlEx(Me.Page, "CBAllowanceFlag"), CheckBox)
             If Not cbControl Is Nothing Then
-                THProdVisaKind = If(cbControl.Checked, "1", "0")
+                strProdVisaKind = If(cbControl.Checked, "1", "0")
             End If
 
             cbControl = DirectCast(FindControlEx(Me.Page, "CBEPayment"), CheckBox)
             If Not cbControl Is Nothing Then
-                THEtcPayment = If(cbControl.Checked, "1", "0")
+                strEtcPayment = If(cbControl.Checked, "1", "0")
             End If
 
             cbControl = DirectCast(FindControlEx(Me.Page, "CBAutoTempPay"), CheckBox)
             If Not cbControl Is Nothing Then
-                THAcmAutoPrePayFlag = If(cbControl.Checked, "1", "0")
+                strAcmAutoPrePayFlag = If(cbControl.Checked, "1", "0")
             End If
 
             ' The card flag is recalculated only when adding. On edit, which deletes and then
             ' re-adds, the three flags keep the checkbox values as they are.
             If Me.PageAction = MyCoreTools.EnumFun.PageAction.Add Then
                 ' A checked EPayment always clears the card flag, whatever the member amounts are.
-                If THEtcPayment = "1" Then '檢查EPayment有勾選則不配發代金卡
-                    THProdVisaKind = "0"
+                If strEtcPayment = "1" Then '檢查EPayment有勾選則不配發代金卡
+                    strProdVisaKind = "0"
                 Else
                     Dim decAcvMoney As Decimal = 0
                     Dim decMaxPayMoney As Decimal = 10000 '一專案最高可以配發多少代金卡
@@ -417,7 +416,7 @@ Partial Public Class UCActPayMix
                                     Dim blndlDel As Boolean = GetBoolean(GetControlValue(dli, "CBdlDel").ToString)
                                     Dim strdlPlanName As String = GetSplitFragment(GetControlValue(dli, "DDLdlPlanName"), ":", 1)
                                     Dim decdlAcvMoney As Decimal = GetDecimal(GetControlValue(dli, "TBdlAcvMoney", EnumExt.ControlValueType.NumericValue))
-                                    Dim logAcPrePayFlag As Boolean = GetBoolean(GetControlValue(dgItem, "TBAcPrePayFlag").ToString)
+                                    Dim blnAcPrePayFlag As Boolean = GetBoolean(GetControlValue(dgItem, "TBAcPrePayFlag").ToString)
                                     Dim decAdjusMoney As Decimal = GetDecimal(GetControlValue(dgItem, "TBdgAdjustMoney", EnumExt.ControlValueType.NumericValue))
                                     ' Deleted member rows are skipped. A row also adds nothing
                                     ' when its amount plus the row's adjustment is zero. For
@@ -429,7 +428,7 @@ Partial Public Class UCActPayMix
                                             ' blnPrePayFlag, which rules out cards. Exit For
                                             ' leaves only this DataList; the outer grid loop keeps
                                             ' going, but the flag already decides the result.
-                                            If logAcPrePayFlag Then
+                                            If blnAcPrePayFlag Then
                                                 blnPrePayFlag = True
                                                 Exit For
                                             Else
@@ -444,9 +443,9 @@ Partial Public Class UCActPayMix
                     '配發代金卡總部以0元或超過一萬不能申請代金卡
                     If blnPrePayFlag OrElse decAcvMoney < 1 OrElse decAcvMoney > decMaxPayMoney Then
 
-                        THProdVisaKind = "0"
+                        strProdVisaKind = "0"
                     Else
-                        THProdVisaKind = "1"
+                        strProdVisaKind = "1"
                     End If
 
                 End If
@@ -473,10 +472,10 @@ Partial Public Class UCActPayMix
                 drRow("acpMoney") = dblacpMoney
                 drRow("acpModifyUser") = strModifyUser
                 drRow("acpModifyDTime") = strModifyDTime
-                drRow("acpProdVisaKind") = THProdVisaKind
-                drRow("acpEtcPayment") = THEtcPayment
-                drRow("acmAutoPrePayFlag") = THAcmAutoPrePayFlag
-                Dim intPMonth As Integer = 0, intPDate As Integer = 0, strWorkDate As String = ""
+                drRow("acpProdVisaKind") = strProdVisaKind
+                drRow("acpEtcPayment") = strEtcPayment
+                drRow("acmAutoPrePayFlag") = strAcmAutoPrePayFlag
+                Dim intPMonth As Integer = 0, intPDate As Integer = 0
 
                 BaseFun.GetAcmWorkDate(SessionManager.Default_Year, drRow("acpMarkDate"), intPMonth, intPDate)
                 drRow("acpPayMonth") = intPMonth
@@ -493,7 +492,7 @@ Partial Public Class UCActPayMix
             Else '新增紅利帳號
                 ' With no visa rows, the header uses the form's case numbers, the session year and
                 ' the new pay number, and acpMoney is 0.
-                Dim drRow As DataRow, i As Integer
+                Dim drRow As DataRow
                 drRow = objDT.Rows(0)
                 dblacpMoney = 0
                 drRow("acpPayYear") = SessionManager.Default_Year
@@ -503,7 +502,7 @@ Partial Public Class UCActPayMix
                 drRow("acpModifyDTime") = strModifyDTime
 
 
-                Dim intPMonth As Integer = 0, intPDate As Integer = 0, strWorkDate As String = ""
+                Dim intPMonth As Integer = 0, intPDate As Integer = 0
 
                 BaseFun.GetAcmWorkDate(SessionManager.Default_Year, drRow("acpMarkDate"), intPMonth, intPDate)
                 drRow("acpPayMonth") = intPMonth
@@ -511,9 +510,9 @@ Partial Public Class UCActPayMix
                 drRow("acmDate") = (CDbl(SessionManager.Default_Year) + 1911) & "/" & intPMonth & "/" & intPDate
 
                 drRow("acpMoney") = 0
-                drRow("acpProdVisaKind") = THProdVisaKind
-                drRow("acpEtcPayment") = THEtcPayment
-                drRow("acmAutoPrePayFlag") = THAcmAutoPrePayFlag
+                drRow("acpProdVisaKind") = strProdVisaKind
+                drRow("acpEtcPayment") = strEtcPayment
+                drRow("acmAutoPrePayFlag") = strAcmAutoPrePayFlag
                 drRow("acpPayName") = TBAcpPayName.Text
                 drRow("actBuyKind") = ddlactBuyKind.SelectedValue
 
@@ -556,10 +555,10 @@ Partial Public Class UCActPayMix
                 drRow1("acpMoney") = dblacpMoney
                 drRow1("acpModifyUser") = strModifyUser
                 drRow1("acpModifyDTime") = strModifyDTime
-                drRow1("acpProdVisaKind") = THProdVisaKind
-                drRow1("acpEtcPayment") = THEtcPayment
-                drRow1("acmAutoPrePayFlag") = THAcmAutoPrePayFlag
-                Dim intPMonth As Integer = 0, intPDate As Integer = 0, strWorkDate As String = ""
+                drRow1("acpProdVisaKind") = strProdVisaKind
+                drRow1("acpEtcPayment") = strEtcPayment
+                drRow1("acmAutoPrePayFlag") = strAcmAutoPrePayFlag
+                Dim intPMonth As Integer = 0, intPDate As Integer = 0
 
                 BaseFun.GetAcmWorkDate(SessionManager.Default_Year, drRow1("acpMarkDate"), intPMonth, intPDate)
                 drRow1("acpPayMonth") = intPMonth
