@@ -422,8 +422,7 @@ Partial Public Class UCActPayMixTrl
         End If
         ' An empty table gets one blank row added, and the caller's table keeps that row.
         If parDT.Rows.Count = 0 Then
-            Dim r As DataRow = parDT.NewRow
-            parDT.Rows.Add(r)
+            parDT.Rows.Add(parDT.NewRow)
         End If
         CollectByAttributes.SingleData.SetDataToCtrl(Me, parDT.Rows(0))
     End Sub
@@ -440,7 +439,6 @@ Partial Public Class UCActPayMixTrl
     Private Function CheckAllInputData() As String
         Dim strRtn As String = ""
 
-        Dim blnIsNumb As Boolean = False
         Dim intSN As Integer = 0
 
         Dim objTemp As TextBox
@@ -488,9 +486,9 @@ Partial Public Class UCActPayMixTrl
             '///////////////////
             '   Table 起始設定
             '///////////////////
-            Dim dtXls As DataTable = Me.GetUCDataSource()
-            Dim dtTmp As DataTable = dtXls.Clone
-            Dim dt1Tmp As DataTable = dtXls.Clone
+            Dim dtSource As DataTable = Me.GetUCDataSource()
+            Dim dtTmp As DataTable = dtSource.Clone
+            Dim dt1Tmp As DataTable = dtSource.Clone
 
             Dim dblAmt As Double = 0
 
@@ -501,7 +499,7 @@ Partial Public Class UCActPayMixTrl
 
             Dim strProdVisaKind As String = ""      '72菸酒  旅費 checkBox:allowanceFlag
             Dim strEtcPayment As String = ""        '其他代支 checkBox:EPayment
-            Dim strAuthTempPay As String = ""       '轉自動暫付 checkBox:AutoTempPay
+            Dim strAutoTempPay As String = ""       '轉自動暫付 checkBox:AutoTempPay
             Dim strTrlKidNum As String = ""
             Dim objTextBox As TextBox
 
@@ -517,7 +515,7 @@ Partial Public Class UCActPayMixTrl
             objCB = Me.Page.FindControlEx("CBEPayment")
             strEtcPayment = If(objCB IsNot Nothing, If(objCB.Checked, "1", "0"), "")
             objCB = Me.Page.FindControlEx("CBAutoTempPay")
-            strAuthTempPay = If(objCB IsNot Nothing, If(objCB.Checked, "1", "0"), "")
+            strAutoTempPay = If(objCB IsNot Nothing, If(objCB.Checked, "1", "0"), "")
 
 
             '當為新增時，要先設定是否為紙本暫付(輕案件暫付)
@@ -531,7 +529,7 @@ Partial Public Class UCActPayMixTrl
 
                     Dim AcpM As Decimal = 0
                     Dim AllowanceMoney As Decimal = 10000
-                    Dim is72 As Boolean = False
+                    Dim blnPrePayFlag As Boolean = False
 
                     Dim ctlUCActPayVisaMix As UCActPayVisaMix = Me.Page.FindControlEx("UCActPayVisaMix1")
                     Dim dgGrid2 As DataGrid = ctlUCActPayVisaMix.FindControlEx("DataGrid2")
@@ -561,10 +559,10 @@ Partial Public Class UCActPayMixTrl
                                                     If dlMoney + dlAdjustMoney <> 0 Then
 
                                                         If dlPreFlag = True Then
-                                                            is72 = True
+                                                            blnPrePayFlag = True
                                                             ' Exit For leaves only the DataList loop, and the
-                                                            ' outer grid loop keeps going. Since is72 is already
-                                                            ' True, the result is "0" either way.
+                                                            ' outer grid loop keeps going. Since blnPrePayFlag
+                                                            ' is already True, the result is "0" either way.
                                                             Exit For
                                                         Else
                                                             ' Only dlMoney is summed. dlAdjustMoney decides
@@ -585,7 +583,7 @@ Partial Public Class UCActPayMixTrl
                     ' Light-case prepayment rule: "1" only when no counted row has the prepay flag
                     ' and the counted total is from 1 to 10000 inclusive. Example: rows of 3000
                     ' and 4500 give 7500, so "1"; 12000 gives "0"; a total of 0 gives "0".
-                    If is72 = True OrElse 1 > AcpM OrElse AcpM > AllowanceMoney Then
+                    If blnPrePayFlag = True OrElse 1 > AcpM OrElse AcpM > AllowanceMoney Then
                         strProdVisaKind = "0"
                     Else
                         strProdVisaKind = "1"
@@ -598,78 +596,76 @@ Partial Public Class UCActPayMixTrl
             '///////////////////
             '更新 ActPay
             '///////////////////
-            Dim drXls As DataRow
+            Dim drSource As DataRow
             ' Precondition: actPayVisaDT must be set by the host page before saving. Its first row
             ' supplies the keys and all its rows supply the amount.
             If objDTPayVisa.Rows.Count > 0 Then '有請求數
-                ' dtXls always has a single row, and drXls and dr2 below are that same row.
+                ' dtSource always has a single row, and drSource and dr2 below are that same row.
                 ' ImportRow copies its current values, so each import must happen before the next
                 ' overwrite. Columns not set here, such as acpPayName, carry over into the actPay1
                 ' rows.
-                drXls = dtXls.Rows(0)    '取得第一筆資料
+                drSource = dtSource.Rows(0)    '取得第一筆資料
                 '累計請求數
                 For i As Integer = 0 To objDTPayVisa.Rows.Count - 1
                     ' Appending "" turns DBNull into "", and Val of "" is 0. Example: "1500", ""
                     ' and "2500" sum to 4000.
                     dblAmt += Val(objDTPayVisa.Rows(i)("AcvMoney") & "")
                 Next
-                drXls("acmYear") = objDTPayVisa.Rows(0)("acmYear")
-                drXls("acmNo") = objDTPayVisa.Rows(0)("acmNoPrv")       '此步原設為acmNo=acmNoPrv
-                drXls("acpPayYear") = objDTPayVisa.Rows(0)("acpPayYear")
-                drXls("acpPayNo") = objDTPayVisa.Rows(0)("acpPayNo")
-                drXls("acpPayNoPrv") = objDTPayVisa.Rows(0)("acpPayNoPrv")
+                drSource("acmYear") = objDTPayVisa.Rows(0)("acmYear")
+                drSource("acmNo") = objDTPayVisa.Rows(0)("acmNoPrv")       '此步原設為acmNo=acmNoPrv
+                drSource("acpPayYear") = objDTPayVisa.Rows(0)("acpPayYear")
+                drSource("acpPayNo") = objDTPayVisa.Rows(0)("acpPayNo")
+                drSource("acpPayNoPrv") = objDTPayVisa.Rows(0)("acpPayNoPrv")
                 '累計請求數
-                drXls("acpMoney") = dblAmt
-                drXls("acpModifyUser") = strNowMan
-                drXls("acpModifyDTime") = strNowTime
+                drSource("acpMoney") = dblAmt
+                drSource("acpModifyUser") = strNowMan
+                drSource("acpModifyDTime") = strNowTime
 
                 '輕案件暫付等新舊欄位
-                drXls("acpProdVisaKind") = strProdVisaKind
-                drXls("acpEtcPayment") = strEtcPayment
-                drXls("acmAutoPrePayFlag") = strAuthTempPay
+                drSource("acpProdVisaKind") = strProdVisaKind
+                drSource("acpEtcPayment") = strEtcPayment
+                drSource("acmAutoPrePayFlag") = strAutoTempPay
 
-                Dim dw As Integer = 0
-                Dim dd As Integer = 0
-                Dim CanDate As String = ""
-                ' GetAcmWorkDate fills dw and dd from acpMarkDate, so acpMarkDate must already be
-                ' collected as text.
-                BaseFun.GetAcmWorkDate(CType(SessionManager.Default_Year, Integer), CType(drXls("acpMarkDate"), String), dw, dd)
-                drXls("acpPayMonth") = dw
-                drXls("acpPayDay") = dd
+                Dim intPMonth As Integer = 0
+                Dim intPDate As Integer = 0
+                ' GetAcmWorkDate fills intPMonth and intPDate from acpMarkDate, so acpMarkDate must
+                ' already be collected as text.
+                BaseFun.GetAcmWorkDate(CType(SessionManager.Default_Year, Integer), CType(drSource("acpMarkDate"), String), intPMonth, intPDate)
+                drSource("acpPayMonth") = intPMonth
+                drSource("acpPayDay") = intPDate
 
                 ' The session year plus 1911 becomes the stored year. Month and day are not
-                ' zero-padded. Example: year 113, dw 3, dd 5 gives "2024/3/5".
-                drXls("acmDate") = CStr(CType(SessionManager.Default_Year, Double) + 1911) & "/" & dw & "/" & dd
+                ' zero-padded. Example: year 113, intPMonth 3, intPDate 5 gives "2024/3/5".
+                drSource("acmDate") = CStr(CType(SessionManager.Default_Year, Double) + 1911) & "/" & intPMonth & "/" & intPDate
 
-                drXls("acpPayName") = TBAcpPayName.Text     'ADD 衡平分項
+                drSource("acpPayName") = TBAcpPayName.Text     'ADD 衡平分項
 
                 '匯入 dtTmp
-                dtTmp.ImportRow(drXls)
+                dtTmp.ImportRow(drSource)
             Else    '沒有請求數
                 '    有可能為轉入承辦事項 所以直接新增一筆Table去塞值
-                drXls = dtXls.Rows(0)    '取得第一筆資料
+                drSource = dtSource.Rows(0)    '取得第一筆資料
                 ' With no request rows, the keys come from the control's own properties and the
                 ' amount is fixed at 0.
                 dblAmt = 0
-                drXls("acpPayYear") = SessionManager.Default_Year
-                drXls("acpPayNo") = intCtrlAcpPayNoNew
-                drXls("acpPayNoPrv") = intCtrlAcpPayNoPrv
-                drXls("acpModifyUser") = strNowMan
-                drXls("acpModifyDTime") = strNowTime
-                Dim dw As Integer = 0
-                Dim dd As Integer = 0
-                Dim CanDate As String = ""
-                BaseFun.GetAcmWorkDate(CType(SessionManager.Default_Year, Integer), CType(drXls("acpMarkDate"), String), dw, dd)
-                drXls("acpPayMonth") = dw
-                drXls("acpPayDay") = dd
-                drXls("acmDate") = CStr(CType(SessionManager.Default_Year, Double) + 1911) & "/" & dw & "/" & dd
-                drXls("acpMoney") = 0
-                drXls("acpProdVisaKind") = strProdVisaKind
-                drXls("acpEtcPayment") = strEtcPayment
-                drXls("acmAutoPrePayFlag") = strAuthTempPay
-                drXls("acpPayName") = TBAcpPayName.Text     'ADD 衡平分項
+                drSource("acpPayYear") = SessionManager.Default_Year
+                drSource("acpPayNo") = intCtrlAcpPayNoNew
+                drSource("acpPayNoPrv") = intCtrlAcpPayNoPrv
+                drSource("acpModifyUser") = strNowMan
+                drSource("acpModifyDTime") = strNowTime
+                Dim intPMonth As Integer = 0
+                Dim intPDate As Integer = 0
+                BaseFun.GetAcmWorkDate(CType(SessionManager.Default_Year, Integer), CType(drSource("acpMarkDate"), String), intPMonth, intPDate)
+                drSource("acpPayMonth") = intPMonth
+                drSource("acpPayDay") = intPDate
+                drSource("acmDate") = CStr(CType(SessionManager.Default_Year, Double) + 1911) & "/" & intPMonth & "/" & intPDate
+                drSource("acpMoney") = 0
+                drSource("acpProdVisaKind") = strProdVisaKind
+                drSource("acpEtcPayment") = strEtcPayment
+                drSource("acmAutoPrePayFlag") = strAutoTempPay
+                drSource("acpPayName") = TBAcpPayName.Text     'ADD 衡平分項
                 '匯入 dtTmp
-                dtTmp.ImportRow(drXls)
+                dtTmp.ImportRow(drSource)
             End If
 
             '更新 ActPay1
@@ -687,7 +683,7 @@ Partial Public Class UCActPayMixTrl
                 For j As Integer = 0 To objDTPayVisa1.DefaultView.Count - 1
                     dblAmt += Val(objDTPayVisa1.DefaultView(j)("acvMoney") & "")
                 Next
-                dr2 = dtXls.Rows(0)    '取得第一筆資料
+                dr2 = dtSource.Rows(0)    '取得第一筆資料
                 dr2("acmYear") = dtDistinct.Rows(i)("acmYear")
                 dr2("acmNo") = dtDistinct.Rows(i)("acmNoPrv")      '此步原設為acmNo=acmNoPrv
                 dr2("acpPayYear") = dtDistinct.Rows(i)("acpPayYear")
@@ -702,14 +698,13 @@ Partial Public Class UCActPayMixTrl
                 '20081231 輕案件暫付等新舊欄位
                 dr2("acpProdVisaKind") = strProdVisaKind
                 dr2("acpEtcPayment") = strEtcPayment
-                dr2("acmAutoPrePayFlag") = strAuthTempPay
-                Dim dw As Integer = 0
-                Dim dd As Integer = 0
-                Dim CanDate As String = ""
-                BaseFun.GetAcmWorkDate(CType(SessionManager.Default_Year, Integer), CType(dr2("acpMarkDate"), String), dw, dd)
-                dr2("acpPayMonth") = dw
-                dr2("acpPayDay") = dd
-                dr2("acmDate") = CStr(CType(SessionManager.Default_Year, Double) + 1911) & "/" & dw & "/" & dd
+                dr2("acmAutoPrePayFlag") = strAutoTempPay
+                Dim intPMonth As Integer = 0
+                Dim intPDate As Integer = 0
+                BaseFun.GetAcmWorkDate(CType(SessionManager.Default_Year, Integer), CType(dr2("acpMarkDate"), String), intPMonth, intPDate)
+                dr2("acpPayMonth") = intPMonth
+                dr2("acpPayDay") = intPDate
+                dr2("acmDate") = CStr(CType(SessionManager.Default_Year, Double) + 1911) & "/" & intPMonth & "/" & intPDate
                 dr2("acpPayYear1") = dtDistinct.Rows(i)("acmYear")
                 '匯入 dt1Tmp
                 dt1Tmp.ImportRow(dr2)
@@ -725,11 +720,9 @@ Partial Public Class UCActPayMixTrl
 
             '更新明細表關連檔
             If Left(LCase(strCtrlAcmKidNum), 3) = LCase("Trl") Then
-                Dim strTrlKidNum1 As String = ""
-                strTrlKidNum1 = strTrlKidNum
                 ' Travel links are updated only for kid numbers starting with "Trl" in any case.
                 ' True is passed on add and False on delete.
-                relActTrlDataFun.UpdateRelActTrlData(intCtrlAcmYear, intCtrlAcmNo, intCtrlAcmNo1, intCtrlAcpPayYear, 0, intCtrlAcpPayNoPrv, strTrlKidNum1, True, objConnection, parTrans)
+                relActTrlDataFun.UpdateRelActTrlData(intCtrlAcmYear, intCtrlAcmNo, intCtrlAcmNo1, intCtrlAcpPayYear, 0, intCtrlAcpPayNoPrv, strTrlKidNum, True, objConnection, parTrans)
             End If
 
             ' The method commits, rolls back and closes only when CheckConnection returned True.
@@ -770,9 +763,7 @@ Partial Public Class UCActPayMixTrl
 
             '更新明細表關連檔
             If Left(LCase(strCtrlAcmKidNum), 3) = LCase("Trl") Then
-                Dim strTrlKidNum1 As String = ""
-                strTrlKidNum1 = strTrlKidNum
-                relActTrlDataFun.UpdateRelActTrlData(intCtrlAcmYear, intCtrlAcmNo, intCtrlAcmNo1, intCtrlAcpPayYear, 0, intCtrlAcpPayNoPrv, strTrlKidNum1, False, objConnection, parTrans)
+                relActTrlDataFun.UpdateRelActTrlData(intCtrlAcmYear, intCtrlAcmNo, intCtrlAcmNo1, intCtrlAcpPayYear, 0, intCtrlAcpPayNoPrv, strTrlKidNum, False, objConnection, parTrans)
             End If
 
             If blnOpenConnStatus Then parTrans.Commit()
@@ -807,9 +798,7 @@ Partial Public Class UCActPayMixTrl
 
             '更新明細表關連檔
             If Left(LCase(strCtrlAcmKidNum), 3) = LCase("Trl") Then
-                Dim strTrlKidNum1 As String = ""
-                strTrlKidNum1 = strTrlKidNum
-                relActTrlDataFun.UpdateRelActTrlData(intCtrlAcmYear, intCtrlAcmNo, intCtrlAcmNo1, intCtrlAcpPayYear, 0, intCtrlAcpPayNoPrv, strTrlKidNum1, True, objConnection, parTrans)
+                relActTrlDataFun.UpdateRelActTrlData(intCtrlAcmYear, intCtrlAcmNo, intCtrlAcmNo1, intCtrlAcpPayYear, 0, intCtrlAcpPayNoPrv, strTrlKidNum, True, objConnection, parTrans)
             End If
 
             If blnOpenConnStatus Then parTrans.Commit()
