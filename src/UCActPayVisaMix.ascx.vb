@@ -371,7 +371,6 @@ Partial Public Class UCActPayVisaMix
             For I As Int32 = 0 To .Items.Count - 1
                 Dim strToolTip As String = ""
                 Dim blnEnable As Boolean = False
-                blnEnable = False
 
                 ' Row key with 11 fields in a fixed order: acmYear, acmNo, acvNo, acmNo1, acvNo1,
                 ' acmNo2, acvNo2, acpPayYear, acpPayNo, acvSubNo, acmNoPrv. SaveGrid2Data,
@@ -509,15 +508,15 @@ Partial Public Class UCActPayVisaMix
                 objNewRow("acvBgtDepCode") = MyWebTools.ObjCtrlTool.GetCtrlToolTip(objCtrl1)
                 '// 業務費分類
                 Dim strAcvOutlayYear As String = ""
-                Dim strAcvOutlayYears As String = ""
+                Dim strBizCode As String = ""
                 Dim strPlanCodeName As String = ""
                 Dim strPlanCode As String = ""
                 Dim strOulCodeName As String = ""
                 Dim strOulCode As String = ""
                 objCtrl1 = MyWebTools.ObjCtrlTool.FindCtrl(.Items(I), "TBdgBizName")
-                SplitString(strAcvOutlayYear, strAcvOutlayYears, MyWebTools.ObjCtrlTool.GetCtrlToolTip(objCtrl1), ":")
+                SplitString(strAcvOutlayYear, strBizCode, MyWebTools.ObjCtrlTool.GetCtrlToolTip(objCtrl1), ":")
                 objNewRow("BizName") = MyWebTools.ObjCtrlTool.GetCtrlVal(objCtrl1)
-                objNewRow("acvBizCode") = strAcvOutlayYears
+                objNewRow("acvBizCode") = strBizCode
                 objNewRow("acvOutlayYear") = MyExtensionsTools.ExtenNum.ToMyInteger(strAcvOutlayYear)
                 '// 預算科目計畫編號及名稱
                 objCtrl1 = MyWebTools.ObjCtrlTool.FindCtrl(.Items(I), "TBdgPlanName")
@@ -578,7 +577,6 @@ Partial Public Class UCActPayVisaMix
     Public Sub BindList1Data()
         With DataGrid2
             Dim blnEnable As Boolean = False
-            blnEnable = False
             Dim objCtrl1 As DropDownList
             Dim objCtrl2 As TextBox
             blnEnable = GetCtrlEnable()
@@ -587,23 +585,19 @@ Partial Public Class UCActPayVisaMix
             Dim objDT1 As DataTable
             Dim strDepCode As String
             Dim strAcvOutlayYear As String = "0"
-            Dim strAcvOutlayYears As String = ""
             Dim strPlanCodeName As String = ""
             Dim strPlanCode As String = ""
-            Dim strOulCodeName As String = ""
-            Dim strOulCode As String = ""
             Dim dblTotalMoney As Double = 0
             Dim dblAddTotal As Double = 0
             For I As Integer = 0 To .Items.Count - 1
                 blnEnable = GetCtrlEnable()
                 strDepCode = MyWebTools.ObjCtrlTool.GetCtrlToolTip(.Items(I), "TBdgBgtDepName")
                 strPlanCodeName = MyWebTools.ObjCtrlTool.GetCtrlToolTip(.Items(I), "TBdgPlanName")
-                strOulCodeName = MyWebTools.ObjCtrlTool.GetCtrlVal(.Items(I), "TBdgOulName")
                 dblTotalMoney = MyExtensionsTools.ExtenNum.ToMyNumberNonFormat(MyWebTools.ObjCtrlTool.GetCtrlVal(.Items(I), "TBdgAcvMoney").ToString)
                 dblAddTotal = 0
                 ' The plan tooltip has the form "year:code". The year part selects which code
                 ' version the outlay query reads. When there is no colon, the year becomes "0".
-                SplitString(strAcvOutlayYear, strAcvOutlayYears, strPlanCodeName, ":")        '// 計畫名稱:計畫代號
+                SplitString(strAcvOutlayYear, strPlanCode, strPlanCodeName, ":")        '// 計畫名稱:計畫代號
                 If blnEnable Then
                     objDT = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ",
                                                                         MyExtensionsTools.ExtenNum.ToMyInteger(strAcvOutlayYear), strDepCode, Nothing, strPlanCodeName + "%", Nothing, Nothing, ":", False, 1, Nothing, Nothing, False)
@@ -636,7 +630,7 @@ Partial Public Class UCActPayVisaMix
                             ' Line key with 8 fields: acpPayYear1, acpPayNoPrv, acvMixPayGrpNo,
                             ' acpPayYear, acpPayNo, acvSubNo, acpPayNo1, acvSubNo1. SaveList1Data
                             ' reads them back by this position.
-                            Dim strlstll As String =
+                            Dim strDlNo As String =
                                                     Val(objList1DT.DefaultView(J).Item("acpPayYear1") & "") & ":" &
                                                     Val(objList1DT.DefaultView(J).Item("acpPayNoPrv") & "") & ":" &
                                                     Val(objList1DT.DefaultView(J).Item("acvMixPayGrpNo") & "") & ":" &
@@ -645,19 +639,19 @@ Partial Public Class UCActPayVisaMix
                                                     Val(objList1DT.DefaultView(J).Item("acvSubNo") & "") & ":" &
                                                     Val(objList1DT.DefaultView(J).Item("acpPayNo1") & "") & ":" &
                                                     Val(objList1DT.DefaultView(J).Item("acvSubNo1") & "")
-                            MyWebTools.ObjCtrlTool.SetCtrlToolTip(.Items(J), "LBdlNo", strlstll)
+                            MyWebTools.ObjCtrlTool.SetCtrlToolTip(.Items(J), "LBdlNo", strDlNo)
                             Dim objImg2 As Web.UI.WebControls.Image = MyWebTools.ObjCtrlTool.FindCtrl(.Items(J), "IMdlacvExchNo")
                             If Not objImg2 Is Nothing Then
                                 objImg2.ToolTip = IIf(Trim(objList1DT.DefaultView(J).Item("acvExchNo") & "") <> "", Trim(objList1DT.DefaultView(J).Item("acvExchNo") & ""), Trim(objList1DT.DefaultView(J).Item("acvExchNo1") & ""))
                                 If objImg2.ToolTip = "" Then objImg2.Visible = False
                             End If
                             If objList1DT.DefaultView(J).Item("FK_DetailNo").ToString <> "0" AndAlso objList1DT.DefaultView(J).Item("FK_DetailNo").ToString <> "" Then
-                                Dim TBdlPKDetailNo As Label = MyWebTools.ObjCtrlTool.FindCtrl(.Items(J), "LBdlPKDetailNo")
-                                MyWebTools.ObjCtrlTool.SetCtrlVal(TBdlPKDetailNo, objList1DT.DefaultView(J).Item("FK_DetailNo").ToString)
+                                Dim objLbPKDetailNo As Label = MyWebTools.ObjCtrlTool.FindCtrl(.Items(J), "LBdlPKDetailNo")
+                                MyWebTools.ObjCtrlTool.SetCtrlVal(objLbPKDetailNo, objList1DT.DefaultView(J).Item("FK_DetailNo").ToString)
                                 If strShowFundAccDetailNo = "1" Then
-                                    MyWebTools.ObjCtrlTool.SetCtrlVisible(TBdlPKDetailNo, True)
+                                    MyWebTools.ObjCtrlTool.SetCtrlVisible(objLbPKDetailNo, True)
                                 Else
-                                    MyWebTools.ObjCtrlTool.SetCtrlVisible(TBdlPKDetailNo, False)
+                                    MyWebTools.ObjCtrlTool.SetCtrlVisible(objLbPKDetailNo, False)
                                 End If
                             End If
                             MyWebTools.ObjCtrlTool.SetCtrlVal(.Items(J), "TBdlExchNo", objList1DT.DefaultView(J).Item("acvExchNo").ToString)     '沖收款
@@ -739,7 +733,7 @@ Partial Public Class UCActPayVisaMix
                                 objCtrl2 = MyWebTools.ObjCtrlTool.FindCtrl(DataGrid2.Items(I), "TBdgPlanName")
                                 strVal1 = MyWebTools.ObjCtrlTool.GetCtrlToolTip(objCtrl2)
                                 strVal2 = MyWebTools.ObjCtrlTool.GetCtrlVal(objCtrl2)
-                                Dim arVal() As String = CType(strVal2, String).Split(CChar(" "))
+                                Dim arVal() As String = strVal2.Split(CChar(" "))
                                 If Not UBound(arVal) < 1 Then
                                     strVal2 = arVal(1)
                                 End If
@@ -761,7 +755,7 @@ Partial Public Class UCActPayVisaMix
                                 objCtrl2 = MyWebTools.ObjCtrlTool.FindCtrl(DataGrid2.Items(I), "TBdgOulName")
                                 strVal1 = MyWebTools.ObjCtrlTool.GetCtrlToolTip(objCtrl2)
                                 strVal2 = MyWebTools.ObjCtrlTool.GetCtrlVal(objCtrl2)
-                                Dim arVal() As String = CType(strVal2, String).Split(CChar(" "))
+                                Dim arVal() As String = strVal2.Split(CChar(" "))
                                 If Not UBound(arVal) < 1 Then
                                     strVal2 = arVal(1)
                                 End If
@@ -892,15 +886,15 @@ Partial Public Class UCActPayVisaMix
 
                                     '// 業務費分類
                                     Dim strAcvOutlayYear As String = "0"
-                                    Dim strPlanCodeName As String = ""
+                                    Dim strBizCode As String = ""
                                     Dim strPlanCode As String = ""
                                     Dim strOulCode As String = ""
 
                                     objDBox = MyWebTools.ObjCtrlTool.FindCtrl(.Items(J), "DDLdlBizName")
                                     If Not objDBox Is Nothing Then
-                                        SplitString(strAcvOutlayYear, strPlanCodeName, objDBox.SelectedValue, ":")
+                                        SplitString(strAcvOutlayYear, strBizCode, objDBox.SelectedValue, ":")
                                         objNewRow("acvOutlayYear") = MyExtensionsTools.ExtenNum.ToMyInteger(strAcvOutlayYear)
-                                        objNewRow("acvBizCode") = strPlanCodeName
+                                        objNewRow("acvBizCode") = strBizCode
                                         objNewRow("BizName") = objDBox.SelectedItem.Text
                                     End If
 
@@ -910,7 +904,7 @@ Partial Public Class UCActPayVisaMix
                                         SplitString(strAcvOutlayYear, strPlanCode, objDBox.SelectedValue, ":")        '// 計畫名稱:計畫代號
                                         objNewRow("acvOutlayYear") = MyExtensionsTools.ExtenNum.ToMyInteger(strAcvOutlayYear)
                                         objNewRow("acvPlanCode") = strPlanCode
-                                        Dim arVal1() As String = CType(objDBox.SelectedItem.Text, String).Split(CChar(" "))
+                                        Dim arVal1() As String = objDBox.SelectedItem.Text.Split(CChar(" "))
                                         If Not UBound(arVal1) < 1 Then
                                             objNewRow("PlanName") = arVal1(1)
                                         Else
@@ -924,7 +918,7 @@ Partial Public Class UCActPayVisaMix
                                         SplitString(strAcvOutlayYear, strOulCode, objDBox.SelectedValue, ":")
                                         objNewRow("acvOutlayYear") = MyExtensionsTools.ExtenNum.ToMyInteger(strAcvOutlayYear)
                                         objNewRow("acvOutlayCode") = strOulCode
-                                        Dim arVal1() As String = CType(objDBox.SelectedItem.Text, String).Split(New Char() {CChar(" ")}, StringSplitOptions.RemoveEmptyEntries)
+                                        Dim arVal1() As String = objDBox.SelectedItem.Text.Split(New Char() {CChar(" ")}, StringSplitOptions.RemoveEmptyEntries)
                                         If Not UBound(arVal1) < 1 Then
                                             objNewRow("OulName") = arVal1(1)
                                         Else
@@ -1022,12 +1016,12 @@ Partial Public Class UCActPayVisaMix
     ''' 4 as its group number and sub number.
     ''' </summary>
     Public Sub AddListRow(Optional ByVal parQty As Integer = 1, Optional ByVal parIndex As Integer = -1, Optional ByVal parCopyFlag As Boolean = False, Optional parAddZeroData As Boolean = False)
-        Dim intTpl As Integer = 0
+        Dim intMaxSubNo As Integer = 0
         If objList1DT.Rows.Count > 0 Then
             ' Sorting descending makes row 0 of the view hold the highest acvSubNo of the whole
             ' list, not just of one grid row. That keeps acvMixPayGrpNo unique across the list.
             objList1DT.DefaultView.Sort = " acvSubNo Desc "
-            intTpl = CInt(objList1DT.DefaultView(0).Item("acvSubNo"))
+            intMaxSubNo = CInt(objList1DT.DefaultView(0).Item("acvSubNo"))
         End If
         Dim intBase As Integer = 0
         Dim objNewRow As DataRow
@@ -1070,13 +1064,13 @@ Partial Public Class UCActPayVisaMix
                         ' acpPayNoNew can still be 0 here. UpdateAddData overwrites acpPayNo1 and
                         ' acpPayNo with acpPayNoNew at save time.
                         objNewRow("acpPayNo1") = acpPayNoNew
-                        objNewRow("acvSubNo1") = intTpl + intBase
+                        objNewRow("acvSubNo1") = intMaxSubNo + intBase
                         strAcvWhere = " acmYear=" & arVal(0) & " And acmNo=" & arVal(1) & " And acvNo=" & arVal(2) & " And acmNo1=" & arVal(3) & " And acvNo1=" & arVal(4) & " And acmNo2=" & arVal(5) & " And acvNo2=" & arVal(6) & " And acpPayYear=" & arVal(7) & " And acpPayNo=" & arVal(8) & " And acvSubNo=" & arVal(9)
 
                     Else
                         objNewRow("acpPayYear") = MySessionTools.SessionManager.Default_Year
                         objNewRow("acpPayNo") = acpPayNoNew
-                        objNewRow("acvSubNo") = intTpl + intBase
+                        objNewRow("acvSubNo") = intMaxSubNo + intBase
                         objNewRow("acpPayNo1") = 0
                         objNewRow("acvSubNo1") = 0
                         strAcvWhere = " acmYear=" & arVal(0) & " And acmNo=" & arVal(1) & " And acvNo=" & arVal(2) & " And acmNo1=" & arVal(3) & " And acvNo1=" & arVal(4) & " And acmNo2=" & arVal(5) & " And acvNo2=" & arVal(6) & " And IsNull(acpPayNo1,0)=0 And IsNull(acvSubNo1,0)=0"
@@ -1084,7 +1078,7 @@ Partial Public Class UCActPayVisaMix
 
                     objNewRow("acpPayYear1") = MySessionTools.SessionManager.Default_Year
                     objNewRow("acpPayNoPrv") = acpPayNoPrv
-                    objNewRow("acvMixPayGrpNo") = intTpl + intBase
+                    objNewRow("acvMixPayGrpNo") = intMaxSubNo + intBase
 
                     '// 支出科目
                     objCtrl1 = MyWebTools.ObjCtrlTool.FindCtrl(.Items(I), "TBdgAccKindName")
@@ -1102,13 +1096,13 @@ Partial Public Class UCActPayVisaMix
 
                     '// 業務費分類
                     Dim strAcvOutlayYear As String = "0"
-                    Dim strPlanCodeName As String = ""
+                    Dim strBizCode As String = ""
                     Dim strPlanCode As String = ""
                     Dim strOulCode As String = ""
                     Dim arOutput() As String
                     objCtrl1 = MyWebTools.ObjCtrlTool.FindCtrl(.Items(I), "TBdgBizName")
-                    SplitString(strAcvOutlayYear, strPlanCodeName, MyWebTools.ObjCtrlTool.GetCtrlToolTip(objCtrl1), ":")
-                    objNewRow("acvBizCode") = (strPlanCodeName)
+                    SplitString(strAcvOutlayYear, strBizCode, MyWebTools.ObjCtrlTool.GetCtrlToolTip(objCtrl1), ":")
+                    objNewRow("acvBizCode") = strBizCode
                     objNewRow("BizName") = MyWebTools.ObjCtrlTool.GetCtrlVal(objCtrl1)
                     objNewRow("acvOutlayYear") = MyExtensionsTools.ExtenNum.ToMyInteger(strAcvOutlayYear)
 
@@ -1173,36 +1167,27 @@ Partial Public Class UCActPayVisaMix
         End If
         Try
             With DataGrid2
-                Dim strArForSplit() As String
                 Dim intI As Integer        'datalist迴圈
-                Dim objLbAcpAccTime As System.Web.UI.WebControls.Label
-                Dim objLbAcpAccTime1 As System.Web.UI.WebControls.Label
-                Dim sblRequestCaseMoney As Double
+                Dim dblRequestCaseMoney As Double
                 For I As Integer = 0 To .Items.Count - 1
-                    objLbAcpAccTime = CType(DataGrid2.Items(I).FindControl("LBdgAcvNo"), Label)
-                    strArForSplit = objLbAcpAccTime.ToolTip.Split(CChar(":"))
-
                     objList1DataList = CType(.Items(I).FindControl("DataList1"), DataList)
-                    sblRequestCaseMoney = Val(Replace(CType(.Items(I).FindControl("TBdgAcvMoney"), TextBox).Text, ",", ""))
+                    dblRequestCaseMoney = Val(Replace(CType(.Items(I).FindControl("TBdgAcvMoney"), TextBox).Text, ",", ""))
                     dblTotalMoney = 0         '存檔前第一筆資料重新計算
                     ' The line amounts of the grid row plus its adjustment must not exceed the grid
                     ' amount. For example, lines of 6,000 and 3,500 plus an adjustment of 600 make
                     ' 10,100, which fails against 10,000.
                     For intI = 0 To objList1DataList.Items.Count - 1
-                        If intI = objList1DataList.Items.Count - 1 Then
-                            objLbAcpAccTime1 = CType(objList1DataList.Items(intI).FindControl("LBdlNo"), Label)
-                        End If
                         dblTotalMoney += Replace(CType(objList1DataList.Items(intI).FindControl("TBdlAcvMoney"), TextBox).Text, ",", "")
                     Next intI
-                    Dim sblAdjustMoney As Double = 0     '增加調整數作扣減
+                    Dim dblAdjustMoney As Double = 0     '增加調整數作扣減
                     Dim TBAdjustMoney As TextBox = CType(.Items(I).FindControl("TBdgAdjustMoney"), TextBox)
-                    If Not (TBAdjustMoney Is Nothing) Then sblAdjustMoney = Val(Replace(TBAdjustMoney.Text, ",", ""))
-                    If sblAdjustMoney < 0 Then
+                    If Not (TBAdjustMoney Is Nothing) Then dblAdjustMoney = Val(Replace(TBAdjustMoney.Text, ",", ""))
+                    If dblAdjustMoney < 0 Then
                         If strErrMsgs <> "" Then strErrMsgs += vbCrLf
                         strErrMsgs += "第" & I + 1 & "筆調整數不得為負數。"
                     End If
-                    dblTotalMoney += sblAdjustMoney
-                    If dblTotalMoney > sblRequestCaseMoney Then
+                    dblTotalMoney += dblAdjustMoney
+                    If dblTotalMoney > dblRequestCaseMoney Then
                         If strErrMsgs <> "" Then strErrMsgs += vbCrLf
                         strErrMsgs += "第" & I + 1 & "筆預算超出原動支剩餘金額。"
                     End If
@@ -1249,9 +1234,9 @@ Partial Public Class UCActPayVisaMix
             objDBCmd1.Parameters.AddWithValue("@acpPayNoPrv", intCtrlAcpPayNoPrv)
             objDBCmd1.Parameters.AddWithValue("@acpOption", 6)
             ' An empty box is stored as DBNull.
-            objDBCmd1.Parameters.AddWithValue("@acpWho", CObj(IIf(strAcpWho6 = "", DBNull.Value, strAcpWho6)))
-            objDBCmd1.Parameters.AddWithValue("@acpWho2", CObj(IIf(strAcpWho26 = "", DBNull.Value, strAcpWho26)))
-            objDBCmd1.Parameters.AddWithValue("@acpWho3", CObj(IIf(strAcpWho36 = "", DBNull.Value, strAcpWho36)))
+            objDBCmd1.Parameters.AddWithValue("@acpWho", IIf(strAcpWho6 = "", DBNull.Value, strAcpWho6))
+            objDBCmd1.Parameters.AddWithValue("@acpWho2", IIf(strAcpWho26 = "", DBNull.Value, strAcpWho26))
+            objDBCmd1.Parameters.AddWithValue("@acpWho3", IIf(strAcpWho36 = "", DBNull.Value, strAcpWho36))
             MyDBTools.DBSQLTool.GetDBExec(objDBCmd1)
             If blnKeepFlag Then parTrans.Commit()
         Catch ex As Exception
